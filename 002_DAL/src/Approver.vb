@@ -1,0 +1,8 @@
+Partial Public Class approver
+
+#Region "Upper Layer Functions"
+
+#End Region
+
+
+End Class
