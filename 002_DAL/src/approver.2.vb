@@ -10,7 +10,7 @@ Imports Gurock.SmartInspect
 ''' </summary>
 ''---------------------------------------------------------------------
 <Table(Name:="dbo.approvers")>
-Public Class approver
+Partial Public Class approver
     Implements INotifyPropertyChanging, INotifyPropertyChanged
 
     ''' <summary>
