@@ -114,20 +114,20 @@ Public Class LicensingClient
         Return LMS_Query(request, logger)
     End Function
 
-    Private Function LMS_Query(ByVal request As LicensingRequest, ByVal logger As AdvancedLogger) As LicensingResponse
+    Friend Function LMS_Query(ByVal request As LicensingRequest, ByVal logger As AdvancedLogger) As LicensingResponse
         Dim contentStr = request.ToXml()
 
         Dim headers As New Dictionary(Of [String], [String])
         headers.Add("x-up-id", StyleLib.JsonSaveSanitize(request.Product))
 
         If logger IsNot Nothing Then
-            logger.WriteEntry("Sending License Request to LMS", EventLogEntryType.Information)
-            logger.WriteEntry("Method: POST", EventLogEntryType.Information)
-            logger.WriteEntry("URL: " + LMS_BaseURL, EventLogEntryType.Information)
-            logger.WriteEntry("Headers: x-up-id1:" + request.Product, EventLogEntryType.Information)
+            logger.EventLog("Sending License Request to LMS", EventLogEntryType.Information)
+            logger.EventLog("Method: POST", EventLogEntryType.Information)
+            logger.EventLog("URL: " + LMS_BaseURL, EventLogEntryType.Information)
+            logger.EventLog("Headers: x-up-id1:" + request.Product, EventLogEntryType.Information)
             Dim approverPassword = request.ApproverPassword
             request.ApproverPassword = Nothing
-            logger.WriteEntry("Body: " + request.ToXml(), EventLogEntryType.Information)
+            logger.EventLog("Body: " + request.ToXml(), EventLogEntryType.Information)
             request.ApproverPassword = approverPassword
         End If
 
@@ -135,15 +135,15 @@ Public Class LicensingClient
 
         If response.IsGood Then
             If logger IsNot Nothing Then
-                logger.WriteEntry("Got the license Response back from LMS")
-                logger.WriteEntry("Response: " + response.GoodValue)
+                logger.EventLog("Got the license Response back from LMS")
+                logger.EventLog("Response: " + response.GoodValue)
             End If
 
             Return LicensingResponse.FromXml(response.GoodValue)
 
         Else
             If logger IsNot Nothing Then
-                logger.WriteEntry("Response Error:" + response.BadValue)
+                logger.EventLog("Response Error:" + response.BadValue)
             End If
 
             Dim errorResponse As New LicensingResponse

@@ -37,12 +37,12 @@ Friend Class LicensingServices
             Dim hiddenSubKeyMachine As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(key, False)
             hid = CStr(hiddenSubKeyMachine.GetValue("id"))
             If logger IsNot Nothing Then
-                logger.WriteEntry("Got encrypted HID for license: " + hid)
+                logger.EventLog("Got encrypted HID for license: " + hid)
             End If
             hid = StyleLib.AESDecrypt(hid, passPhrase)
         Catch ex As Exception
             If logger IsNot Nothing Then
-                logger.WriteEntry("Exception: could not find HID for license: " + ex.Message)
+                logger.EventLog("Exception: could not find HID for license: " + ex.Message)
             End If
         End Try
 
@@ -108,8 +108,8 @@ Friend Class LicensingServices
             Dim key = String.Concat(_HIDDEN_REGISTRY_OLD, product, "\Contract")
             Dim hiddenSubKeyMachine = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(key, True)
 
-            hiddenSubKeyMachine.SetValue("id", StyleLib.Encrypt(terms.HardwareID(), passPhrase))
-            hiddenSubKeyMachine.SetValue("license", StyleLib.Encrypt(terms.ToFileContents(), passPhrase))
+            hiddenSubKeyMachine.SetValue("id", StyleLib.AESEncrypt(terms.HardwareID(), passPhrase))
+            hiddenSubKeyMachine.SetValue("license", StyleLib.AESEncrypt(terms.ToFileContents(), passPhrase))
         Catch ex As Exception
             errorMsg += ex.Message
         End Try
@@ -299,7 +299,7 @@ Friend Class LicensingServices
         Dim key As String = "undefined"
 
         If logger IsNot Nothing Then
-            logger.WriteEntry("Regkey Path: " + key)
+            logger.EventLog("Regkey Path: " + key)
         End If
 
         Dim PackageVersion As String = "CoreL"
@@ -312,7 +312,7 @@ Friend Class LicensingServices
         Dim key As String = "undefined"
 
         If logger IsNot Nothing Then
-            logger.WriteEntry("Regkey Path: " + key)
+            logger.EventLog("Regkey Path: " + key)
         End If
 
         Dim PackageVersion As String = "CoreL"

@@ -569,7 +569,7 @@ Public Class AdvancedLogger
     ''' Creates the source and an "&lt;ApplicationName&gt;_Log" log on first use, which needs rights
     ''' to register a source. The text is then mirrored to the session.
     ''' </summary>
-    Public Sub EventLog(ByVal msg As String, ByVal level As EventLogEntryType)
+    Public Sub EventLog(ByVal msg As String, Optional ByVal level As EventLogEntryType = EventLogEntryType.Information)
         Dim eventLogInstance As New System.Diagnostics.EventLog()
 
         If Not System.Diagnostics.EventLog.SourceExists(Me.ApplicationName) Then

@@ -333,6 +333,11 @@ Public Class license
         End If
     End Sub
 
+    ''' <summary>
+    ''' The product that a reactivation code is asked for; not a column.
+    ''' </summary>
+    Public Property productID As String
+
     Public Sub Init()
         Me.hid = ""
         Me.status = "<Not Set>"
