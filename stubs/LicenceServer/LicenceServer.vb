@@ -20,14 +20,13 @@ Public Class ReceivedRequest
 End Class
 
 Public Class LicenceServer
+    Inherits LoopbackServer
     Implements IDisposable
 
-    Private ReadOnly _listener As TcpListener
     Private ReadOnly _requests As New List(Of ReceivedRequest)
 
     Public Sub New(ByVal port As Integer)
-        _listener = New TcpListener(IPAddress.Loopback, port)
-        _listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+        MyBase.New(port)
     End Sub
 
     Public ReadOnly Property Requests As List(Of ReceivedRequest)
@@ -38,30 +37,12 @@ Public Class LicenceServer
         End Get
     End Property
 
-    Public Sub Start()
-        _listener.Start()
-        Dim acceptor As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
-        acceptor.Start()
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        _listener.Stop()
+        [Stop]()
     End Sub
 
-    Private Sub AcceptLoop()
-        Try
-            While True
-                Dim client As TcpClient = _listener.AcceptTcpClient()
-                Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-                worker.Start()
-            End While
-        Catch ex As SocketException
-            ' The listener was stopped.
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
 
-    Private Sub Serve(ByVal client As TcpClient)
+    Protected Overrides Sub Serve(ByVal client As TcpClient)
         Using client
             Dim stream As NetworkStream = client.GetStream()
             Dim lines As String() = ReadHead(stream).Split({vbCrLf}, StringSplitOptions.None)

@@ -16,12 +16,12 @@ Public Class ReceivedMessage
 End Class
 
 Public Class SmtpServer
-    Private ReadOnly _listener As TcpListener
+    Inherits LoopbackServer
     Private ReadOnly _folder As String
     Private ReadOnly _messages As New List(Of ReceivedMessage)
 
     Public Sub New(ByVal port As Integer, Optional ByVal folder As String = Nothing)
-        _listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
         _folder = folder
     End Sub
 
@@ -33,31 +33,13 @@ Public Class SmtpServer
         End Get
     End Property
 
-    Public Sub Start()
+    Public Overrides Sub Start()
         If _folder IsNot Nothing Then Directory.CreateDirectory(_folder)
-        _listener.Start()
-        Dim acceptor As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
-        acceptor.Start()
+        MyBase.Start()
     End Sub
 
-    Public Sub [Stop]()
-        _listener.Stop()
-    End Sub
 
-    Private Sub AcceptLoop()
-        Try
-            While True
-                Dim client As TcpClient = _listener.AcceptTcpClient()
-                Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-                worker.Start()
-            End While
-        Catch ex As SocketException
-            ' The listener was stopped.
-        Catch ex As ObjectDisposedException
-        End Try
-    End Sub
-
-    Private Sub Serve(ByVal client As TcpClient)
+    Protected Overrides Sub Serve(ByVal client As TcpClient)
         Using client
             Dim stream As NetworkStream = client.GetStream()
             Dim reader As New StreamReader(stream, Text.Encoding.UTF8)
