@@ -211,7 +211,7 @@ Friend Class LicensingServices
         If Not GetHiddenRegKeyForWrite(k, logger) Then
             Return False
         End If
-        k.SetValue(_HIDDEN_KEY_LASTRUNTIME, DateTime.Now, Microsoft.Win32.RegistryValueKind.[String])
+        k.SetValue(_HIDDEN_KEY_LASTRUNTIME, DateTime.Now.ToString(), Microsoft.Win32.RegistryValueKind.[String])
         Return True
     End Function
 

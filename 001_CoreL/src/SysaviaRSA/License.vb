@@ -62,6 +62,9 @@ Namespace Global.SysaviaRSA
                     Return Nothing
                 End If
                 Return New LicenseSettings With {.SysaviaLicenseTerms = result}
+            Catch ex As System.Resources.MissingManifestResourceException
+                errorMsg = "Bad license: the maker's public key, which checks its signature, is not here."
+                Return Nothing
             Catch ex As Exception
                 errorMsg = "Bad license: " & ex.Message
                 Return Nothing
