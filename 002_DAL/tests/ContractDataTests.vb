@@ -35,6 +35,24 @@ Public Class ContractDataTests
     End Sub
 
     <Fact>
+    Public Sub ContractLoadsItsLicensesApproversAndLogs()
+        Dim c = Database.SavedContract("Children Co")
+        Database.SavedApprover(c.id, "Kid", "One", "kid@x.example", "pw")
+        Database.SavedLicense(c.id, "Kid", "Two")
+        Using dc As New DataClasses1DataContext()
+            dc.logs.InsertOnSubmit(New log With {.fk_contracts = c.id, .time = Date.Now, .entry = "created"})
+            dc.SubmitChanges()
+        End Using
+        Using dc As New DataClasses1DataContext()
+            Dim loaded = dc.contracts.Single(Function(x) x.id = c.id)
+            Assert.Equal("Kid.One(kid@x.example)", loaded.approvers.Single().Description)
+            Assert.Equal("Two", loaded.licenses.Single().owner_last)
+            Assert.Equal("created", loaded.logs.Single().entry)
+            Assert.Same(loaded, loaded.logs.Single().contract)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ContractPastItsExpiryReadsAsExpired()
         Dim c = Database.SavedContract("Expiring Co")
         c.dategrantedfirstlicense = Date.Now.AddYears(-2)

@@ -111,6 +111,8 @@ Public Class LoggerTests
         AdvancedLogger.LogShared("shared text", "Fn", logger)
         AdvancedLogger.LogSharedEx(New InvalidOperationException("boom"), "FnEx", logger)
         AdvancedLogger.LogShared("nowhere", "Fn")
+        logger.EnterMethod("Risky")
+        logger.LogExceptionLeaveMethod(New ArgumentException("bad argument"))
 
         Dim log = LogOf(name)
         Assert.Contains("obj" & Environment.NewLine & "Nothing", log)
@@ -123,5 +125,7 @@ Public Class LoggerTests
         Assert.Contains("Fn: shared text", log)
         Assert.Contains("System.InvalidOperationException: boom", log)
         Assert.Contains("attempting: FnEx", log)
+        Assert.Contains("System.ArgumentException: bad argument" & Environment.NewLine, log)
+        Assert.Contains(vbTab & "Leave: Risky" & Environment.NewLine, log)
     End Sub
 End Class
