@@ -20,10 +20,9 @@ Public Class ReceivedRequest
 End Class
 
 Public Class LicenceServer
-    Inherits LoopbackServer
+    Inherits LoopbackServer(Of ReceivedRequest)
     Implements IDisposable
 
-    Private ReadOnly _requests As New List(Of ReceivedRequest)
 
     Public Sub New(ByVal port As Integer)
         MyBase.New(port)
@@ -31,9 +30,7 @@ Public Class LicenceServer
 
     Public ReadOnly Property Requests As List(Of ReceivedRequest)
         Get
-            SyncLock _requests
-                Return New List(Of ReceivedRequest)(_requests)
-            End SyncLock
+            Return Received
         End Get
     End Property
 
@@ -60,9 +57,7 @@ Public Class LicenceServer
                 read += count
             End While
             request.Body = Text.Encoding.UTF8.GetString(body, 0, read)
-            SyncLock _requests
-                _requests.Add(request)
-            End SyncLock
+            Keep(request)
 
             If request.Method <> "POST" Then
                 Respond(stream, "200 OK", "text/plain", "Licence server stand-in")

@@ -1,11 +1,12 @@
 ' Shared by the stand-ins in stubs/ that are servers: a TCP server on 127.0.0.1 that serves each
-' connection on a thread of its own.
+' connection on a thread of its own and keeps what it received.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
 
-Public MustInherit Class LoopbackServer
+Public MustInherit Class LoopbackServer(Of TReceived)
     Private ReadOnly _listener As TcpListener
+    Private ReadOnly _received As New List(Of TReceived)
 
     Protected Sub New(ByVal port As Integer)
         _listener = New TcpListener(IPAddress.Loopback, port)
@@ -23,6 +24,27 @@ Public MustInherit Class LoopbackServer
     End Sub
 
     Protected MustOverride Sub Serve(ByVal client As TcpClient)
+
+    ''' <summary>
+    ''' A copy of what was received so far, in order.
+    ''' </summary>
+    Protected ReadOnly Property Received As List(Of TReceived)
+        Get
+            SyncLock _received
+                Return New List(Of TReceived)(_received)
+            End SyncLock
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Keeps the item; gives how many are kept now.
+    ''' </summary>
+    Protected Function Keep(ByVal item As TReceived) As Integer
+        SyncLock _received
+            _received.Add(item)
+            Return _received.Count
+        End SyncLock
+    End Function
 
     Private Sub AcceptLoop()
         Try

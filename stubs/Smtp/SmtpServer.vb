@@ -16,9 +16,8 @@ Public Class ReceivedMessage
 End Class
 
 Public Class SmtpServer
-    Inherits LoopbackServer
+    Inherits LoopbackServer(Of ReceivedMessage)
     Private ReadOnly _folder As String
-    Private ReadOnly _messages As New List(Of ReceivedMessage)
 
     Public Sub New(ByVal port As Integer, Optional ByVal folder As String = Nothing)
         MyBase.New(port)
@@ -27,9 +26,7 @@ Public Class SmtpServer
 
     Public ReadOnly Property Messages As List(Of ReceivedMessage)
         Get
-            SyncLock _messages
-                Return New List(Of ReceivedMessage)(_messages)
-            End SyncLock
+            Return Received
         End Get
     End Property
 
@@ -68,7 +65,7 @@ Public Class SmtpServer
                             line = reader.ReadLine()
                         End While
                         message.Data = data.ToString()
-                        Keep(message)
+                        Save(message)
                         writer.WriteLine("250 OK: queued")
                     Case "RSET"
                         message = New ReceivedMessage()
@@ -95,12 +92,8 @@ Public Class SmtpServer
         Return line.Substring(open + 1, close - open - 1)
     End Function
 
-    Private Sub Keep(ByVal message As ReceivedMessage)
-        Dim count As Integer
-        SyncLock _messages
-            _messages.Add(message)
-            count = _messages.Count
-        End SyncLock
+    Private Sub Save(ByVal message As ReceivedMessage)
+        Dim count As Integer = Keep(message)
         If _folder IsNot Nothing Then
             File.WriteAllText(Path.Combine(_folder, String.Format("{0:yyyyMMdd-HHmmss}-{1}.eml", Date.Now, count)),
                               "X-Envelope-From: " & message.From & vbCrLf & "X-Envelope-To: " & String.Join(", ", message.Recipients) & vbCrLf & message.Data)
