@@ -32,6 +32,7 @@ Public Class ContractDataTests
         Assert.Empty(license.GetByContractID(c.id))
         Assert.Empty(approver.GetByContractID(c.id))
         Assert.True(contract.Delete(c.id, logger))
+        Assert.True(Database.SavedContract("After Delete Co").id > c.id)
     End Sub
 
     <Fact>
@@ -88,6 +89,8 @@ Public Class ContractDataTests
 
     <Fact>
     Public Sub SearchMatchesEachField()
+        ' A contract with a licence that is read first: its licences load while the rest are read.
+        Database.SavedLicense(Database.SavedContract("First Read Co").id, "Bob", "Ray")
         Dim c = Database.SavedContract("Searchable Widgets", "Phone Control Tool")
         c.lictype = "Enterprise"
         c.licmax = 4321

@@ -69,12 +69,26 @@ Public Class SqlCeDataReader
         Return Inner.IsDBNull(ordinal)
     End Function
 
+    ''' <summary>
+    ''' An identity column: INT in License.sql, INTEGER in SQLite (see TSql), which reads it as Int64
+    ''' where SQL Server gives Int32.
+    ''' </summary>
+    Private Function IsIdentity(ByVal ordinal As Integer) As Boolean
+        Return String.Equals(Inner.GetDataTypeName(ordinal), "INTEGER", StringComparison.OrdinalIgnoreCase)
+    End Function
+
     Public Overrides Function GetValue(ByVal ordinal As Integer) As Object
-        Return Inner.GetValue(ordinal)
+        Dim value As Object = Inner.GetValue(ordinal)
+        If IsIdentity(ordinal) AndAlso TypeOf value Is Long Then Return CInt(value)
+        Return value
     End Function
 
     Public Overrides Function GetValues(ByVal values() As Object) As Integer
-        Return Inner.GetValues(values)
+        Dim count As Integer = Math.Min(values.Length, FieldCount)
+        For i As Integer = 0 To count - 1
+            values(i) = GetValue(i)
+        Next
+        Return count
     End Function
 
     Public Overrides Function GetName(ByVal ordinal As Integer) As String
@@ -90,15 +104,19 @@ Public Class SqlCeDataReader
     End Function
 
     Public Overrides Function GetFieldType(ByVal ordinal As Integer) As Type
-        Return Inner.GetFieldType(ordinal)
+        Return If(IsIdentity(ordinal), GetType(Integer), Inner.GetFieldType(ordinal))
     End Function
 
     Public Overrides Function GetSchemaTable() As DataTable
-        Return Inner.GetSchemaTable()
+        Dim table As DataTable = Inner.GetSchemaTable()
+        For Each row As DataRow In table.Rows
+            row(SchemaTableColumn.DataType) = GetFieldType(CInt(row(SchemaTableColumn.ColumnOrdinal)))
+        Next
+        Return table
     End Function
 
     Public Overrides Function GetEnumerator() As IEnumerator
-        Return Inner.GetEnumerator()
+        Return New DbEnumerator(Me)
     End Function
 
     ' SQLite keeps numbers as 64-bit integers or doubles, and the same column may come back as

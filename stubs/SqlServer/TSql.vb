@@ -10,7 +10,12 @@ Friend Module TSql
         Dim parts() As String = sql.Split("'"c)
         For i As Integer = 0 To parts.Length - 1 Step 2
             Dim p As String = parts(i)
-            p = Regex.Replace(p, "\bINT\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)", "INTEGER", RegexOptions.IgnoreCase)
+            ' An identity, like SQLite's AUTOINCREMENT, never gives an id twice; it is the table's key.
+            Dim identity As String = "\bINT\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)"
+            If Regex.IsMatch(p, identity, RegexOptions.IgnoreCase) Then
+                p = Regex.Replace(p, ",\s*CONSTRAINT\s+\[\w+\]\s+PRIMARY\s+KEY\s*\([^)]*\)", "", RegexOptions.IgnoreCase)
+                p = Regex.Replace(p, identity, "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
+            End If
             p = Regex.Replace(p, "\(\s*MAX\s*\)", "", RegexOptions.IgnoreCase)
             p = Regex.Replace(p, "\bREFERENCES\s+\[dbo\]\.", "REFERENCES ", RegexOptions.IgnoreCase)
             p = Regex.Replace(p, "\bCOUNT_BIG\s*\(", "COUNT(", RegexOptions.IgnoreCase)
