@@ -66,7 +66,9 @@ Public Class SendEmail
             Dim sMsg As New MailMessage(sFrom, sTo)
 
             For i As Integer = 1 To sa.Length - 1
-                sMsg.To.Add(sa(i).Trim)
+                If sa(i).Trim <> "" Then 'skip the blank of a trailing or doubled separator
+                    sMsg.To.Add(sa(i).Trim)
+                End If
             Next
 
             ' CCemail and BCCemail must not be Nothing. The default "" splits into one blank

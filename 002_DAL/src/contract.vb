@@ -761,6 +761,7 @@ Public Class contract
                 v.address2 = _t.address2
                 v.country = _t.country
                 v.emaildomain = _t.emaildomain
+                v.emailpurchaser = _t.emailpurchaser
                 v.password = _t.password
                 v.billinginfo = _t.billinginfo
                 v.contractnotificationsent = _t.contractnotificationsent

@@ -317,10 +317,12 @@ Public Class [global]
                 Dim result As Boolean = False
                 Dim counter As Int32 = 0
                 Do While (counter < global_value.Count And result = False)
-                    ' This tests whether the model contains a list entry, not equality. An entry
-                    ' "79" matches model "7965". An empty entry, such as the one from a trailing
-                    ' comma in "7945,", matches every model.
-                    If value.Contains(global_value.Item(counter)) Then
+                    ' This tests whether the model contains a list entry, not equality: "7965"
+                    ' matches model "CP-7965G", but an entry "794" doesn't match the longer number
+                    ' "7945". An empty entry, such as the one from a trailing comma in "7945,", is
+                    ' skipped.
+                    Dim item As String = global_value.Item(counter)
+                    If item <> "" AndAlso Text.RegularExpressions.Regex.IsMatch(value, "(?<!\d)" & Text.RegularExpressions.Regex.Escape(item) & "(?!\d)") Then
                         result = True
                     End If
                     counter = counter + 1
@@ -500,9 +502,7 @@ Public Class [global]
 
             End If
 
-            SaveOrUpdate(o, logger)
-
-            Return True
+            Return SaveOrUpdate(o, logger)
 
         Catch ex As Exception
 

@@ -15,11 +15,13 @@ Public Class ContractDataTests
         Assert.True(c.id > 0)
         c.company = "Updated Co"
         c.licmax = 7
+        c.emailpurchaser = "buyer@x.example"
         Assert.True(contract.SaveOrUpdate(c, logger))
 
         Dim read = contract.GetByID(c.id)
         Assert.Equal("Updated Co", read.company)
         Assert.Equal(7, read.licmax)
+        Assert.Equal("buyer@x.example", read.emailpurchaser)
         Assert.Equal(contract.MaxDate, read.dateexpiry)
 
         Dim a = Database.SavedApprover(c.id, "Del", "Approver", "del@x.example", "pw")

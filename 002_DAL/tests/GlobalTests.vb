@@ -16,6 +16,7 @@ Public Class GlobalTests
         Assert.True([global].Store(key, "second", logger))
         Assert.True([global].Retrieve(key, value, logger))
         Assert.Equal("second", value)
+        Assert.False([global].Store(key, Nothing, logger))
 
         Dim g = [global].getByKeyName(key, logger)
         Assert.Equal(key, [global].getKeyName(g.id, logger))
@@ -43,9 +44,11 @@ Public Class GlobalTests
 
     <Fact>
     Public Sub ValueListsSplitOnEachSeparatorCharacterAndMatchByContaining()
-        [global].Store("PhoneModelsHideCiscoCallMenus", "7945,7965", logger)
+        [global].Store("PhoneModelsHideCiscoCallMenus", "7945,7965,", logger)
         [global].Store("RemovableCiscoCallMenus", "Park,Hold", logger)
-        Assert.Equal({"7945", "7965"}, [global].getValueList("PhoneModelsHideCiscoCallMenus", ",", logger))
+        [global].Store("ShortModels", "794", logger)
+        Assert.Equal({"7945", "7965", ""}, [global].getValueList("PhoneModelsHideCiscoCallMenus", ",", logger))
+        Assert.False([global].isStringContainsKeyValueItem("ShortModels", ",", "Cisco 7945", logger))
         Assert.Empty([global].getValueList("PhoneModelsHideCiscoCallMenus", "", logger))
         Assert.True([global].isModelToHideCiscoCallMenuItems("Cisco 7965G", logger))
         Assert.False([global].isModelToHideCiscoCallMenuItems("Cisco 8841", logger))

@@ -53,7 +53,7 @@ Public Class MailTests
                            New SendMailAttachment With {.Name = "data.pdf", .Bytes = New Byte() {37, 80, 68, 70}, .ContentType = SendEmail.ContentType_PDF},
                            New SendMailAttachment With {.Name = "nothing"}}
         Dim err As String = "unset"
-        Assert.True(SendEmail.Send("a@x.example; b@x.example", "<b>Grüße</b>", "Send " & name, err, logger, "c@x.example", "d@x.example,e@x.example", attachments))
+        Assert.True(SendEmail.Send("a@x.example;; b@x.example;", "<b>Grüße</b>", "Send " & name, err, logger, "c@x.example", "d@x.example,e@x.example", attachments))
         Assert.Equal("", err)
 
         Dim m = WaitFor("Send " & name)
