@@ -176,7 +176,7 @@ Public Class AdvancedLogger
 
     Sub DebugLeaveMethod(Optional ByVal MethodStr As String = "notset")
         If System.Diagnostics.Debugger.IsAttached Then
-            LeaveMethod(MethodStr)
+            leaveMethodInternal(methodStr:=MethodStr)
         End If
     End Sub
 
@@ -322,12 +322,12 @@ Public Class AdvancedLogger
                 MethodeName = methodStr & resultMessage
             End If
 
-            ' Calls over 1 ms print whole milliseconds with group separators, such as " (1,234
-            ' ms)". Shorter calls print ElapsedTicks / 10000 with four decimals.
+            ' Calls of 2 ms or more print whole milliseconds with group separators, such as
+            ' " (1,234 ms)". Shorter calls print the elapsed milliseconds with four decimals.
             If stopWatch.ElapsedMilliseconds > 1 Then
                 MethodeName = MethodeName + String.Format(" ({0:n0} ms)", stopWatch.ElapsedMilliseconds)
             Else
-                MethodeName = MethodeName + String.Format(" ({0:f4} ms)", stopWatch.ElapsedTicks / 10000)
+                MethodeName = MethodeName + String.Format(" ({0:f4} ms)", stopWatch.Elapsed.TotalMilliseconds)
             End If
         Catch ex As Exception
             MethodeName += " (Elapsed time not available)"

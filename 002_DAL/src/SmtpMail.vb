@@ -45,7 +45,7 @@ Public Class SendEmail
 
             Dim fromEmailServer As MailServer
 
-            fromEmailServer = New MailServer() With {.Host = "mail.sysavia.example", .User = "donotreply@sysavia.example", .Password = "<smtp-password>", .Port = "25"}
+            fromEmailServer = New MailServer() With {.Host = "mail.sysavia.example", .User = "donotreply@sysavia.example", .Password = My.MySettings.Default.SmtpPassword, .Port = "25"}
             If fromEmailServer Is Nothing Then
                 err = "MailServer not set in DB"
                 logger.LogError(err)
@@ -186,9 +186,8 @@ Public Class SendEmail
 
 
     Public Shared Function IsEmailValid(ByVal mail As String) As Boolean
-        ' The pattern is not anchored, so an address-like substring anywhere in mail counts as a
-        ' match.
-        Dim regex As New Regex("\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*")
+        ' The pattern is anchored, so the whole of mail must be the address.
+        Dim regex As New Regex("^\w+([-+.]\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*$")
         Return regex.IsMatch(mail)
     End Function
 End Class

@@ -581,11 +581,11 @@ Public Class contract
 
 #Region " STATIC FUNCTIONS "
     Public Shared Function GetRealID(ByVal complexID As String) As Integer
-        If String.IsNullOrEmpty(complexID) OrElse complexID.Length <> 6 OrElse complexID.Substring(0, 2) <> "12" Then Return -1
+        If String.IsNullOrEmpty(complexID) OrElse complexID.Length < 6 OrElse complexID.Substring(0, 2) <> "12" Then Return -1
         Dim id As String = complexID.Substring(2)
 
         Dim intID As Integer = 0
-        If Int32.TryParse(id, intID) = False Then Return -1
+        If Int32.TryParse(id, intID) = False OrElse intID.ToString("0000") <> id Then Return -1
         Return intID
     End Function
     Public Shared Function Prefix(ByVal licType As String) As String
@@ -827,7 +827,7 @@ Public Class contract
             Return True
 
         Catch ex As Exception
-            logger.LogExceptionLeaveMethod(ex, "notset")
+            logger.LogException(ex, "notset")
             Return False
 
         Finally

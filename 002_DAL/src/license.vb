@@ -540,7 +540,7 @@ Public Class license
             Return True
 
         Catch ex As Exception
-            logger.LogExceptionLeaveMethod(ex, "notset")
+            logger.LogException(ex, "notset")
             Return False
         Finally
             logger.LeaveMethod()

@@ -29,5 +29,16 @@ Namespace My
                 Return CType(Me("LicenseConnectionString1"), String)
             End Get
         End Property
+
+        ''' <summary>
+        ''' The password of the SMTP account that SendEmail sends through. It has no default here:
+        ''' the running program's .config gives it.
+        ''' </summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute()> _
+        Public ReadOnly Property SmtpPassword() As String
+            Get
+                Return CType(Me("SmtpPassword"), String)
+            End Get
+        End Property
     End Class
 End Namespace
