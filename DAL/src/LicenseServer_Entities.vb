@@ -405,14 +405,8 @@ Public Class MailServer
         Dim UC = New DataClasses1DataContext
 
         'get the specific MailServer
-        Dim _s = (From e In UC.MailServers _
+        Return (From e In UC.MailServers _
           Select e).SingleOrDefault
-
-        If _s Is Nothing Then
-            Return Nothing
-        End If
-
-        Return _s
     End Function
 
     ''' <summary>
@@ -441,7 +435,6 @@ Public Class MailServer
                 _s.SSL = _e.SSL
                 _s.AuthenticateBefore = _e.AuthenticateBefore
                 _s.FromEmailAddr = _e.FromEmailAddr
-                _s.User = _e.User
             End If
 
             UC.SubmitChanges()

@@ -839,8 +839,7 @@ Public Class contract
 
 #Region " TOSTRING "
     Public Overrides Function ToString() As String
-        Dim s As String = "Contract " & "id=" & id.ToString & " company=" & company & " product=" & product
-        Return s
+        Return "Contract id=" & id.ToString & " company=" & company & " product=" & product
     End Function
 #End Region
 
@@ -887,17 +886,17 @@ Public Class contract
 
             ElseIf field = "Licensed User" Then
                 ' Find the appropriate licensed_users, then the corresponding contract IDs.
-                Dim x As New List(Of contract)
+                Dim found As New List(Of contract)
                 For Each c As contract In dc.contracts
                     For Each l As license In c.licenses
                         Dim lu As String = String.Format("{0}.{1}", l.owner_first.ToLower, l.owner_last.ToLower)
                         If lu.Contains(value.ToLower) Then
                             ' That contract
-                            x.Add(c)
+                            found.Add(c)
                         End If
                     Next
                 Next
-                Return x.Distinct(New ContractComparer).ToList
+                Return found.Distinct(New ContractComparer).ToList
 
             ElseIf field = "Email Domain" Then
                 Return dc.contracts.Where(Function(o) o.emaildomain.ToLower.Contains(value)).ToList
@@ -909,9 +908,7 @@ Public Class contract
                 Return dc.contracts.Where(Function(o) String.Concat(o.address1, " ", o.address2, ", ", o.country).ToLower.Contains(value)).ToList
 
             ElseIf field = "Approvers" Then
-                Dim a2 = dc.contracts.ToList
-
-                Return a2.Where(Function(o As contract) o.approvers.LongCount(Function(x) (x.firstname.ToLower.Contains(value) Or x.lastname.ToLower.Contains(value) Or x.email.ToLower.Contains(value))) > 0).ToList
+                Return dc.contracts.ToList.Where(Function(o As contract) o.approvers.LongCount(Function(x) (x.firstname.ToLower.Contains(value) Or x.lastname.ToLower.Contains(value) Or x.email.ToLower.Contains(value))) > 0).ToList
 
             Else
                 logger.LogError("Unrecognized search field: " & field)

@@ -31,7 +31,7 @@ Public Class [global]
     End Property
 
     <Column(Storage:="_keyname", DbType:="NVarChar(50) NOT NULL", CanBeNull:=False)> _
-    Public Property [keyname]() As String
+    Public Property keyname() As String
 
         Get
 
@@ -106,12 +106,10 @@ Public Class [global]
     End Function
 
     Public Shared Function getByKeyName(keyname As String, logger As AdvancedLogger) As [global]
-        Dim result As [global]
         Try
             Using dc As New DataClasses1DataContext()
-                result = (From v In dc.globals _
+                Return (From v In dc.globals _
                       Where v.keyname = keyname).SingleOrDefault
-                Return result
             End Using
         Catch ex As Exception
             logger.LogException(ex, "[DAL] globals getKeyName() keyname =" + keyname.ToString)
@@ -144,8 +142,7 @@ Public Class [global]
     Public Shared Function GetList() As List(Of [global])
         Using dc As New DataClasses1DataContext()
 
-            Dim results = From r In dc.globals
-            Return results.ToList
+            Return dc.globals.ToList
         End Using
     End Function
 
@@ -197,12 +194,12 @@ Public Class [global]
             Using dc As New DataClasses1DataContext()
 
 
-                Dim [keyname] = _g.keyname
+                Dim keyname = _g.keyname
 
                 ' SingleOrDefault throws if two rows share a keyname. The catch then logs and
                 ' returns False.
-                Dim [result] As [global] = (From v In dc.globals _
-                      Where v.keyname = [keyname]).SingleOrDefault
+                Dim result As [global] = (From v In dc.globals _
+                      Where v.keyname = keyname).SingleOrDefault
 
                 ' Rows are matched by keyname, not id. A new object is inserted as passed, and its
                 ' id is filled in by AutoSync on submit. An object loaded by getByKeyName belongs
@@ -280,7 +277,7 @@ Public Class [global]
     End Function
 
 
-    Public Shared Function setValueFromList(keyname As String, seperator As String, ByRef values As List(Of String), logger As AdvancedLogger) As Boolean
+    Public Shared Function setValueFromList(keyname As String, separator As String, ByRef values As List(Of String), logger As AdvancedLogger) As Boolean
 
         Dim result As [global] = getByKeyName(keyname, logger)
 
@@ -289,12 +286,8 @@ Public Class [global]
                 ' The list is joined with the whole separator string, whereas getValueList splits
                 ' on each of its characters. A key that does not exist is never created, and the
                 ' method returns False.
-                result.value = String.Join(seperator, values.ToArray)
-                If (SaveOrUpdate(result, logger)) Then
-                    Return True
-                Else
-                    Return False
-                End If
+                result.value = String.Join(separator, values.ToArray)
+                Return SaveOrUpdate(result, logger)
 
             End If
         Catch ex As Exception
@@ -306,22 +299,22 @@ Public Class [global]
     End Function
 
 
-    Public Shared Function isStringContainsKeyValueItem(keyname As String, seperator As String, value As String, logger As AdvancedLogger) As Boolean
+    Public Shared Function isStringContainsKeyValueItem(keyname As String, separator As String, value As String, logger As AdvancedLogger) As Boolean
 
         Try
 
-            Dim global_value As List(Of String) = getValueList(keyname, seperator, logger)
+            Dim items As List(Of String) = getValueList(keyname, separator, logger)
 
 
-            If Not global_value Is Nothing And Not String.IsNullOrEmpty(value) Then
+            If Not items Is Nothing And Not String.IsNullOrEmpty(value) Then
                 Dim result As Boolean = False
                 Dim counter As Int32 = 0
-                Do While (counter < global_value.Count And result = False)
+                Do While (counter < items.Count And result = False)
                     ' This tests whether the model contains a list entry, not equality: "7965"
                     ' matches model "CP-7965G", but an entry "794" doesn't match the longer number
                     ' "7945". An empty entry, such as the one from a trailing comma in "7945,", is
                     ' skipped.
-                    Dim item As String = global_value.Item(counter)
+                    Dim item As String = items.Item(counter)
                     If item <> "" AndAlso Text.RegularExpressions.Regex.IsMatch(value, "(?<!\d)" & Text.RegularExpressions.Regex.Escape(item) & "(?!\d)") Then
                         result = True
                     End If

@@ -327,7 +327,7 @@ Public Class license
         End If
     End Sub
 
-    Protected Overridable Sub SendPropertyChanged(ByVal propertyName As [String])
+    Protected Overridable Sub SendPropertyChanged(ByVal propertyName As String)
         If ((Me.PropertyChangedEvent Is Nothing) = false) Then
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
         End If
@@ -376,8 +376,7 @@ Public Class license
             ' The context is disposed on return, so the contract of the returned license cannot be
             ' loaded lazily afterwards. Lookups are by key, so at most one row can match.
             Using db As New DataClasses1DataContext
-                Dim lic As license = db.licenses.SingleOrDefault(Function(v) v.id = id)
-                Return lic
+                Return db.licenses.SingleOrDefault(Function(v) v.id = id)
             End Using
         Catch ex As Exception
             logger.LogException(ex, "notset")
@@ -444,8 +443,7 @@ Public Class license
             Dim db As New DataClasses1DataContext
             ' If two licenses share a ticket, SingleOrDefault throws. The caller then gets
             ' Nothing, the same as when no license matches.
-            Dim lic As license = db.licenses.SingleOrDefault(Function(o) o.ticket = ticket)
-            Return lic
+            Return db.licenses.SingleOrDefault(Function(o) o.ticket = ticket)
         Catch ex As Exception
             logger.LogException(ex, "license.GetByTicket()")
             Return Nothing
@@ -454,8 +452,7 @@ Public Class license
 
     Public Shared Function GetList() As List(Of license)
         Dim db As New DataClasses1DataContext
-        Dim results As List(Of license) = db.licenses.ToList
-        Return results
+        Return db.licenses.ToList
     End Function
 
     Public Shared Function GetList(ByVal filter As SearchLicensesC, ByVal logger As AdvancedLogger) As List(Of license)
@@ -503,7 +500,6 @@ Public Class license
                 t.reactivation_code = _t.reactivation_code
                 t.daterequested = _t.daterequested
                 t.dategranted = _t.dategranted
-                t.daterequested = _t.daterequested
                 t.dateexpiry = _t.dateexpiry
                 t.filehash = _t.filehash
                 t.owner_first = _t.owner_first
