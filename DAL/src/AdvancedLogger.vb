@@ -84,7 +84,7 @@ Public Class AdvancedLogger
             ' configuration.
             If (main Is Nothing) Then
                 currentSession = Nothing
-                mainApplication = New Gurock.SmartInspect.SmartInspect(("Default"))
+                mainApplication = New Gurock.SmartInspect.SmartInspect("Default")
 
                 Dim filePath As String = Path.Combine(logfolder, "log_Default.sil")
                 filestring = "file(append=""true"", filename=""" + filePath + """, maxparts=""40"", maxsize=""5000"", rotate=""daily"", buffer=""0"", level=""verbose""), pipe(level=""verbose"", reconnect=""true"", reconnect.interval=""15"", backlog.enabled=""false"",async.enabled=""false"")"
@@ -92,7 +92,7 @@ Public Class AdvancedLogger
                 mainApplication.Enabled = True
                 mainApplication.Level = Gurock.SmartInspect.Level.Debug
                 mainApplication.DefaultLevel = Gurock.SmartInspect.Level.Verbose
-                main = mainApplication.AddSession(("Default"))
+                main = mainApplication.AddSession("Default")
 
             End If
         End If
@@ -212,7 +212,6 @@ Public Class AdvancedLogger
 
     Public ReadOnly Property CurrentMethodStack() As Stack(Of MethodCallInfo)
         Get
-            Dim methodStack As Stack(Of MethodCallInfo) = Nothing
             Dim threadId = Threading.Thread.CurrentThread.ManagedThreadId
             Return _threadSafeMethodStacks.GetOrAdd(threadId, New Stack(Of MethodCallInfo))
         End Get
@@ -237,8 +236,7 @@ Public Class AdvancedLogger
     ''' happens in the inner EnterMethod.
     ''' </summary>
     Public Sub EnterMethod(methodStr As String, objectStr As String, stateStr As String, ParamArray arguments As String())
-        Dim secureArgs = arguments
-        Dim fullMethodStr = String.Format("{0} ({1})", methodStr, String.Join(", ", secureArgs))
+        Dim fullMethodStr = String.Format("{0} ({1})", methodStr, String.Join(", ", arguments))
         If (objectStr <> "") Then fullMethodStr = String.Format("{0} on {{{1}}}", fullMethodStr, objectStr)
         If (stateStr <> "") Then fullMethodStr = String.Format("{0} with {{{1}}}", fullMethodStr, stateStr)
 
@@ -301,7 +299,7 @@ Public Class AdvancedLogger
     Public Sub leaveMethodInternal(Optional resultMessage As String = "", Optional methodStr As String = "notset")
 
         If (Not IsLoggerEnabled()) Then Return
-        Dim MethodeName As String = ""
+        Dim leaveText As String = ""
 
         Try
             Dim methodName As String = "notset"
@@ -317,26 +315,26 @@ Public Class AdvancedLogger
             End If
 
             If (methodStr = "notset") Then
-                MethodeName = methodName & resultMessage
+                leaveText = methodName & resultMessage
             Else
-                MethodeName = methodStr & resultMessage
+                leaveText = methodStr & resultMessage
             End If
 
             ' Calls of 2 ms or more print whole milliseconds with group separators, such as
             ' " (1,234 ms)". Shorter calls print the elapsed milliseconds with four decimals.
             If stopWatch.ElapsedMilliseconds > 1 Then
-                MethodeName = MethodeName + String.Format(" ({0:n0} ms)", stopWatch.ElapsedMilliseconds)
+                leaveText = leaveText + String.Format(" ({0:n0} ms)", stopWatch.ElapsedMilliseconds)
             Else
-                MethodeName = MethodeName + String.Format(" ({0:f4} ms)", stopWatch.Elapsed.TotalMilliseconds)
+                leaveText = leaveText + String.Format(" ({0:f4} ms)", stopWatch.Elapsed.TotalMilliseconds)
             End If
         Catch ex As Exception
-            MethodeName += " (Elapsed time not available)"
+            leaveText += " (Elapsed time not available)"
         End Try
 
         If (Me.currentSession Is Nothing) Then
-            AdvancedLogger.main.LeaveMethod(ToSecureLogString(MethodeName))
+            AdvancedLogger.main.LeaveMethod(ToSecureLogString(leaveText))
         Else
-            Me.currentSession.LeaveMethod(ToSecureLogString(MethodeName))
+            Me.currentSession.LeaveMethod(ToSecureLogString(leaveText))
         End If
     End Sub
 
@@ -636,23 +634,22 @@ Public Class AdvancedLogger
                                                                                   ' value ends at whitespace or a semicolon.
                                                                                   Dim pattern = String.Format("^(.*){0}=([^\s;]+)[;|\s]*(.*)$", paramName)
                                                                                   Dim replacePattern = String.Format("{0}=$2", paramName)
-                                                                                  Dim match As Func(Of String, String) = Function(x)
-                                                                                                                             Dim eqPos = paramName.Length
-                                                                                                                             Return String.Format("{0}=", x.Substring(0, eqPos)) + If(showInitial, x.Substring(eqPos + 1, 1) + New String("*"c, x.Length - eqPos - 2), New String("*"c, x.Length - eqPos - 1))
-                                                                                                                         End Function
+                                                                                  Dim mask As Func(Of String, String) = Function(x)
+                                                                                                                            Dim eqPos = paramName.Length
+                                                                                                                            Return String.Format("{0}=", x.Substring(0, eqPos)) + If(showInitial, x.Substring(eqPos + 1, 1) + New String("*"c, x.Length - eqPos - 2), New String("*"c, x.Length - eqPos - 1))
+                                                                                                                        End Function
                                                                                   Const opts = Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline
 
-                                                                                  Dim tempParams = New Text.RegularExpressions.Regex(pattern, opts)
-                                                                                  Dim hasMatch = tempParams.IsMatch(input)
-                                                                                  Dim newParams = tempParams.Replace(input, replacePattern)
+                                                                                  Dim credentialRegex = New Text.RegularExpressions.Regex(pattern, opts)
+                                                                                  Dim hasMatch = credentialRegex.IsMatch(input)
+                                                                                  Dim credential = credentialRegex.Replace(input, replacePattern)
                                                                                   If Not hasMatch Then Return input
 
                                                                                   ' The key and value are escaped and matched ignoring
                                                                                   ' case, so "PWD=secret" is also replaced. The key is
                                                                                   ' written back in lower case, as it appears in
                                                                                   ' credentialFieldNames.
-                                                                                  Dim output = New Text.RegularExpressions.Regex(Text.RegularExpressions.Regex.Escape(newParams), opts).Replace(input, match(newParams))
-                                                                                  Return output
+                                                                                  Return New Text.RegularExpressions.Regex(Text.RegularExpressions.Regex.Escape(credential), opts).Replace(input, mask(credential))
                                                                               End Function
 
             If String.IsNullOrWhiteSpace(logStrRaw) Then Return ""
