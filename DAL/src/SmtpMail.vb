@@ -88,12 +88,10 @@ Public Class SendEmail
                 End If
             Next
 
-            If True Then
-                Dim bccmailuplinx As String = "licensingmonitor@sysavia.example"
-                ' This is added after the caller's BCCs, so every mail reaches the monitoring
-                ' address, even when no BCC was given.
-                sMsg.Bcc.Add(bccmailuplinx)
-            End If
+            Dim bccmailuplinx As String = "licensingmonitor@sysavia.example"
+            ' This is added after the caller's BCCs, so every mail reaches the monitoring
+            ' address, even when no BCC was given.
+            sMsg.Bcc.Add(bccmailuplinx)
 
             sMsg.Subject = subject
             sMsg.Body = htmlMsg
