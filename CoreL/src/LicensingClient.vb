@@ -40,13 +40,13 @@ Public Class LicensingClient
         Return True
     End Function
 
-    Public Function RequestNewLicense(ByVal product As String, ByVal contractID As String, ByVal firstName As String, ByVal lastName As String, ByVal emall As String, ByVal comment As String, ByVal hid As String, ByVal logger As AdvancedLogger) As LicensingResponse
+    Public Function RequestNewLicense(ByVal product As String, ByVal contractID As String, ByVal firstName As String, ByVal lastName As String, ByVal email As String, ByVal comment As String, ByVal hid As String, ByVal logger As AdvancedLogger) As LicensingResponse
         Dim request As New LicensingRequest
         request.Product = product
         request.ContractID = contractID
         request.OwnerFirstName = firstName
         request.OwnerLastName = lastName
-        request.OwnerEmail = emall
+        request.OwnerEmail = email
         request.OwnerComment = comment
         request.HardwareID = hid
         request.SetHardwareID(hid)
@@ -56,11 +56,11 @@ Public Class LicensingClient
         Return LMS_Query(request, logger)
     End Function
 
-    Public Function RequestNewLicense(ByVal product As String, ByVal contractID As String, ByVal cucmIP As String, ByVal approverEmall As String, ByVal approverPassword As String, ByVal hid As String, ByVal logger As AdvancedLogger) As LicensingResponse
+    Public Function RequestNewLicense(ByVal product As String, ByVal contractID As String, ByVal cucmIP As String, ByVal approverEmail As String, ByVal approverPassword As String, ByVal hid As String, ByVal logger As AdvancedLogger) As LicensingResponse
         Dim request As New LicensingRequest
         request.Product = product
         request.ContractID = contractID
-        request.ApproverEmail = approverEmall
+        request.ApproverEmail = approverEmail
         request.ApproverPassword = approverPassword
         request.CUCM_IP = cucmIP
         request.HardwareID = hid
@@ -117,7 +117,7 @@ Public Class LicensingClient
     Friend Function LMS_Query(ByVal request As LicensingRequest, ByVal logger As AdvancedLogger) As LicensingResponse
         Dim contentStr = request.ToXml()
 
-        Dim headers As New Dictionary(Of [String], [String])
+        Dim headers As New Dictionary(Of String, String)
         headers.Add("x-up-id", StyleLib.JsonSaveSanitize(request.Product))
 
         If logger IsNot Nothing Then
